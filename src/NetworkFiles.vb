@@ -68,7 +68,7 @@ Public Class NetworkFiles
         If ((resultValue = 0)) Then
             Dim i As Integer
             For i = 0 To totalentries - 1
-                iter = New IntPtr(bufptr.ToInt32 + (i * Len(file)))
+                iter = New IntPtr(bufptr.ToInt64 + (i * Marshal.SizeOf(file)))
                 file = CType(Marshal.PtrToStructure(iter, GetType(FILE_INFO_3)), FILE_INFO_3)
 
                 fileInfo.Add(New NetworkFile(file.fi3_id, file.fi3_permission, file.fi3_num_locks, file.fi3_pathname, file.fi3_username))

@@ -126,7 +126,7 @@ Public Class NetworkServers
         Do
             ' Each pass gets its own buffer pointer, which is freed at the end of that pass.
             Dim pBuf As New IntPtr()
-            Dim valuePtr As Integer
+            Dim valuePtr As Long
             ' Level 101 selects SERVER_INFO_101 entries. A Nothing server name queries the local
             ' computer. A prefmaxlen of -1 lets the API allocate a buffer big enough for all
             ' entries, so one call normally returns everything.
@@ -138,7 +138,7 @@ Public Class NetworkServers
             If returVal = 0 Or returVal = 234 Or dwEntriesread > 0 Then
                 ' Anything read is used, even when the return code is an error, as long as entries
                 ' were returned.
-                valuePtr = pBuf.ToInt32()
+                valuePtr = pBuf.ToInt64()
 
                 Dim i As Integer
                 ' With zero entries read, the loop body never runs and nothing is added.
