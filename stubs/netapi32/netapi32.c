@@ -265,14 +265,13 @@ int NetShareAdd(const wchar *servername, int level, const SHARE_INFO_2 *buf, uin
     for (int i = 0; i < t.n && !result; i++)
         if (!strcasecmp(t.r[i].f[0], name)) result = NERR_DuplicateShare;
     if (!result) {
-        char number[4][16];
+        char number[3][16];
         snprintf(number[0], 16, "%u", buf->type);
         snprintf(number[1], 16, "%u", buf->permissions);
         snprintf(number[2], 16, "%d", (int32_t)buf->max_uses);
-        snprintf(number[3], 16, "0");
         t.r = realloc(t.r, (t.n + 1) * sizeof(row));
         row *r = &t.r[t.n++];
-        const char *f[FIELDS] = { name, number[0], remark ? remark : "", number[1], number[2], number[3],
+        const char *f[FIELDS] = { name, number[0], remark ? remark : "", number[1], number[2], "0",
                                   path, passwd ? passwd : "" };
         for (int j = 0; j < FIELDS; j++) r->f[j] = strdup(f[j]);
         r->gone = 0;
