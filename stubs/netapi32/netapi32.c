@@ -181,13 +181,19 @@ static int is_local16(const wchar *name)
     return local;
 }
 
-int NetServerEnum(const wchar *servername, int level, void **bufptr, int prefmaxlen, int *entriesread,
-                  int *totalentries, uint32_t servertype, const wchar *domain, int resume_handle)
+/* Clears an Enum call's outputs, then checks its server and level: 0 when the call may go on. */
+static int enum_start(int local, int level, int wanted, void **bufptr, int *entriesread, int *totalentries)
 {
     *bufptr = NULL;
     *entriesread = *totalentries = 0;
-    if (!is_local16(servername)) return ERROR_BAD_NETPATH;
-    if (level != 101) return ERROR_INVALID_LEVEL;
+    return !local ? ERROR_BAD_NETPATH : level != wanted ? ERROR_INVALID_LEVEL : 0;
+}
+
+int NetServerEnum(const wchar *servername, int level, void **bufptr, int prefmaxlen, int *entriesread,
+                  int *totalentries, uint32_t servertype, const wchar *domain, int resume_handle)
+{
+    int refused = enum_start(is_local16(servername), level, 101, bufptr, entriesread, totalentries);
+    if (refused) return refused;
     table t = load("servers");
     char *wanted = domain ? to_utf8(domain) : strdup(t.n ? t.r[0].f[0] : "");
     /* SV_TYPE_ALL (every bit) asks for all machines; the domain bit alone among others asks for domains. */
@@ -227,10 +233,8 @@ int NetServerEnum(const wchar *servername, int level, void **bufptr, int prefmax
 int NetShareEnum(const char *servername, int level, void **bufptr, int prefmaxlen, int *entriesread,
                  int *totalentries, int *resume_handle)
 {
-    *bufptr = NULL;
-    *entriesread = *totalentries = 0;
-    if (!is_local(servername)) return ERROR_BAD_NETPATH;
-    if (level != 2) return ERROR_INVALID_LEVEL;
+    int refused = enum_start(is_local(servername), level, 2, bufptr, entriesread, totalentries);
+    if (refused) return refused;
     table t = load("shares");
     buffer b = start(&t, sizeof(SHARE_INFO_2));
     SHARE_INFO_2 *a = (SHARE_INFO_2 *)b.buf;
@@ -299,10 +303,8 @@ int NetShareDel(const wchar *servername, const wchar *netname, int reserved)
 int NetSessionEnum(const wchar *servername, const wchar *uncclientname, const wchar *username, int level,
                    void **bufptr, int prefmaxlen, int *entriesread, int *totalentries, int *resume_handle)
 {
-    *bufptr = NULL;
-    *entriesread = *totalentries = 0;
-    if (!is_local16(servername)) return ERROR_BAD_NETPATH;
-    if (level != 502) return ERROR_INVALID_LEVEL;
+    int refused = enum_start(is_local16(servername), level, 502, bufptr, entriesread, totalentries);
+    if (refused) return refused;
     table t = load("sessions"), files = load("files");
     buffer b = start(&t, sizeof(SESSION_INFO_502));
     SESSION_INFO_502 *a = (SESSION_INFO_502 *)b.buf;
@@ -347,10 +349,8 @@ int NetSessionDel(const wchar *servername, const wchar *uncclientname, const wch
 int NetFileEnum(const char *servername, const char *basepath, const char *username, int level,
                 void **bufptr, int prefmaxlen, int *entriesread, int *totalentries, void *resume_handle)
 {
-    *bufptr = NULL;
-    *entriesread = *totalentries = 0;
-    if (!is_local(servername)) return ERROR_BAD_NETPATH;
-    if (level != 3) return ERROR_INVALID_LEVEL;
+    int refused = enum_start(is_local(servername), level, 3, bufptr, entriesread, totalentries);
+    if (refused) return refused;
     table t = load("files");
     buffer b = start(&t, sizeof(FILE_INFO_3));
     FILE_INFO_3 *a = (FILE_INFO_3 *)b.buf;
