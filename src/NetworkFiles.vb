@@ -13,7 +13,7 @@ Public Class NetworkFiles
     ''' Field order must match the native FILE_INFO_3 layout, because entries are read at fixed
     ''' steps through the returned buffer.
     ''' </summary>
-    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto, pack:=4)> _
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)> _
     Private Structure FILE_INFO_3
         Public fi3_id As Integer
         Public fi3_permission As Integer

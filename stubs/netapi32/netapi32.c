@@ -37,9 +37,7 @@ typedef struct {
     wchar *cltype_name, *transport;
 } SESSION_INFO_502;
 
-#pragma pack(push, 4)
 typedef struct { uint32_t id, permission, num_locks; char *pathname, *username; } FILE_INFO_3;
-#pragma pack(pop)
 
 #define FIELDS 8
 typedef struct { char *f[FIELDS]; int gone; } row;
