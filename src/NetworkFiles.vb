@@ -47,6 +47,10 @@ Public Class NetworkFiles
     ) As Integer
     End Function
 
+    <DllImport("netapi32.dll", SetLastError:=True)> _
+    Private Shared Function NetApiBufferFree(ByVal Buffer As IntPtr) As Integer
+    End Function
+
 #End Region
 
 #Region "Public methods"
@@ -74,6 +78,8 @@ Public Class NetworkFiles
                 fileInfo.Add(New NetworkFile(file.fi3_id, file.fi3_permission, file.fi3_num_locks, file.fi3_pathname, file.fi3_username))
             Next
         End If
+        ' Releases the buffer NetFileEnum allocated.
+        NetApiBufferFree(bufptr)
         Return fileInfo
     End Function
 
