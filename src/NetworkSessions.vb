@@ -30,6 +30,10 @@ Public Class NetworkSessions
     ) As Integer
     End Function
 
+    <DllImport("netapi32.dll", SetLastError:=True)> _
+    Private Shared Function NetApiBufferFree(ByVal Buffer As IntPtr) As Integer
+    End Function
+
     ''' <summary>
     ''' Field order and types must match the native SESSION_INFO_502 layout, because entries are
     ''' read by stepping through the returned buffer one structure size at a time.
@@ -95,6 +99,8 @@ Public Class NetworkSessions
 
                     sessions.Add(session)
                 Next 'i
+                ' Releases this pass's buffer; the next pass gets a new one.
+                NetApiBufferFree(bufptr)
             End If
         Loop While resultValue = 234
 
