@@ -95,7 +95,8 @@ Public Class NetworkSessions
                                                       CInt(sessionInfo502.sesi502_idle_time), _
                                                       CType(sessionInfo502.sesi502_user_flags, NetworkSession.SessionUserFlags), _
                                                       sessionInfo502.sesi502_cltype_name, _
-                                                      sessionInfo502.sesi502_transport)
+                                                      sessionInfo502.sesi502_transport, _
+                                                      computer)
 
                     sessions.Add(session)
                 Next 'i
@@ -175,6 +176,9 @@ Public Class NetworkSessions
             End Get
         End Property
 
+        ' The computer the session was listed from, which Close passes on to NetSessionDel.
+        Private _server As String
+
         Friend Sub New( _
                         ByVal computer As String, _
                         ByVal username As String, _
@@ -183,7 +187,8 @@ Public Class NetworkSessions
                         ByVal idleTime As Integer, _
                         ByVal userFlags As SessionUserFlags, _
                         ByVal clientType As String, _
-                        ByVal transport As String _
+                        ByVal transport As String, _
+                        ByVal server As String _
             )
             Me._computer = computer
             Me._username = username
@@ -193,15 +198,16 @@ Public Class NetworkSessions
             Me._userFlags = userFlags
             Me._clientType = clientType
             Me._transport = transport
+            Me._server = server
         End Sub
 
         ''' <summary>
-        ''' Passing Nothing for server and client name ends every session of this user on the local
-        ''' computer, not only this one. A nonzero result is thrown as a Win32Exception carrying
-        ''' that code.
+        ''' Passing Nothing for the client name ends every session of this user on the computer the
+        ''' session was listed from, not only this one. A nonzero result is thrown as a
+        ''' Win32Exception carrying that code.
         ''' </summary>
         Public Sub Close()
-            Dim resultValue As NetworkErrors = NetSessionDel(Nothing, Nothing, Username)
+            Dim resultValue As NetworkErrors = NetSessionDel(_server, Nothing, Username)
             If resultValue <> NetworkErrors.NERR_Success Then
                 Throw New Win32Exception(resultValue)
             End If
