@@ -86,7 +86,7 @@ Public Class NetworkServers
       ByRef bufptr As IntPtr, ByVal prefmaxlen As Integer,
       ByRef entriesRead As Integer, ByRef totalEntries As Integer,
       ByVal servertype As SV_101_TYPES,
-      <MarshalAs(UnmanagedType.LPWStr)> ByVal domain As String, ByVal resume_handle As Integer) As Integer
+      <MarshalAs(UnmanagedType.LPWStr)> ByVal domain As String, ByRef resume_handle As Integer) As Integer
     End Function
 
 
@@ -121,6 +121,8 @@ Public Class NetworkServers
         ' entries if there is > 0 
         Dim dwEntriesread As Integer = 0
         Dim dwTotalentries As Integer = 0
+        ' Keeps its value across passes, so each pass goes on where the one before stopped.
+        Dim dwResumehandle As Integer = 0
 
         ' The call is repeated until a pass reports that every entry was read.
         Do
@@ -131,7 +133,7 @@ Public Class NetworkServers
             ' computer. A prefmaxlen of -1 lets the API allocate a buffer big enough for all
             ' entries, so one call normally returns everything.
             Dim returVal As Integer = NetServerEnum(Nothing, 101, pBuf, -1, dwEntriesread, dwTotalentries, _
-              CType(serverType, SV_101_TYPES), domain, 0)
+              CType(serverType, SV_101_TYPES), domain, dwResumehandle)
 
             ' if the result = 0 (NERR_Success as defined at MSDN) it is ok to use the result. ' 
             ' 234 will be ERROR_MORE_DATA which is OK as well. 

@@ -188,7 +188,7 @@ static int enum_start(int local, int level, int wanted, void **bufptr, int *entr
 }
 
 int NetServerEnum(const wchar *servername, int level, void **bufptr, int prefmaxlen, int *entriesread,
-                  int *totalentries, uint32_t servertype, const wchar *domain, int resume_handle)
+                  int *totalentries, uint32_t servertype, const wchar *domain, int *resume_handle)
 {
     int refused = enum_start(is_local16(servername), level, 101, bufptr, entriesread, totalentries);
     if (refused) return refused;
