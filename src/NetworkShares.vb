@@ -192,7 +192,7 @@ Public Class NetworkShares
             End Get
         End Property
 
-        Private _maxConcurrentConnections As Integer
+        Private _maxConcurrentConnections As Integer = -1
         Public ReadOnly Property MaxConcurrentConnections() As Integer
             Get
                 Return _maxConcurrentConnections
@@ -304,8 +304,8 @@ Public Class NetworkShares
             info.shi2_type = Type
             info.shi2_remark = Remark
             info.shi2_permissions = Permissions
-            ' -1 requests no limit on concurrent users.
-            info.shi2_max_uses = -1
+            ' -1, kept when no limit was given, requests no limit on concurrent users.
+            info.shi2_max_uses = MaxConcurrentConnections
             info.shi2_current_uses = 0
             info.shi2_path = Path
             info.shi2_passwd = Password

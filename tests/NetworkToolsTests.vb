@@ -65,8 +65,11 @@ Public Class NetworkToolsTests
         State("shares", "data;0;Data;1;10;2;/srv/data;")
         Dim folder = Directory.CreateTempSubdirectory().FullName
         Call New NetworkShares.NetworkShare("docs", folder, "Documents").Create(Nothing)
+        Call New NetworkShares.NetworkShare("team", "Team", NetworkShares.NetworkShare.NetworkShareAccess.Read, 5, folder, Nothing).Create(Nothing)
 
-        Dim docs = New NetworkShares().GetShares(Nothing, NetworkShares.NetworkShare.NetworkShareType.All)(1)
+        Dim created = New NetworkShares().GetShares(Nothing, NetworkShares.NetworkShare.NetworkShareType.All)
+        Assert.Equal({-1, 5}, created.Skip(1).Select(Function(s) s.MaxConcurrentConnections))
+        Dim docs = created(1)
         Assert.Equal({"docs", folder, "Documents"}, {docs.NetName, docs.Path, docs.Remark})
         Assert.Equal(NetworkShares.NetworkShare.NetworkShareType.DiskDrive, docs.Type)
 
