@@ -311,8 +311,8 @@ Public Class NetworkShares
             info.shi2_passwd = Password
             Dim retval As UInt32 = NetShareAdd(computer, 2, info, 0)
 
-            ' Only the codes listed below raise an exception. Success and any other code return
-            ' normally.
+            ' The codes listed below raise an exception with their own message; any other failure
+            ' raises a Win32Exception carrying its code.
             Dim resultValue = CType(retval, NetworkErrors)
             If resultValue = NetworkErrors.ERROR_ACCESS_DENIED Then
                 Throw New Exception("Security context does not have permission to make this call.")
@@ -328,6 +328,8 @@ Public Class NetworkShares
                 Throw New Exception("The operation is invalid for a redirected resource. The specified device name is assigned to a shared resource.")
             ElseIf resultValue = NetworkErrors.NERR_UnknownDevDir Then
                 Throw New Exception("The device or directory does not exist.")
+            ElseIf resultValue <> NetworkErrors.NERR_Success Then
+                Throw New ComponentModel.Win32Exception(resultValue)
             End If
         End Sub
 
@@ -338,8 +340,8 @@ Public Class NetworkShares
             Dim nRet As UInt32
             nRet = NetShareDel(computer, NetName, 0)
 
-            ' Only the codes listed below raise an exception. Success and any other code return
-            ' normally.
+            ' The codes listed below raise an exception with their own message; any other failure
+            ' raises a Win32Exception carrying its code.
             Dim resultValue = CType(nRet, NetworkErrors)
             If resultValue = NetworkErrors.ERROR_ACCESS_DENIED Then
                 Throw New Exception("Security context does not have permission to make this call.")
@@ -349,6 +351,8 @@ Public Class NetworkShares
                 Throw New Exception("Out of memory.")
             ElseIf resultValue = NetworkErrors.NERR_NetNameNotFound Then
                 Throw New Exception("The share name does not exist.")
+            ElseIf resultValue <> NetworkErrors.NERR_Success Then
+                Throw New ComponentModel.Win32Exception(resultValue)
             End If
         End Sub
 

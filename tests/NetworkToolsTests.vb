@@ -77,6 +77,7 @@ Public Class NetworkToolsTests
         Assert.Equal("The share name is already in use on this server.", duplicate.Message)
         Dim missing = Assert.Throws(Of Exception)(Sub() Call New NetworkShares.NetworkShare("gone", Path.Combine(folder, "none")).Create(Nothing))
         Assert.Equal("The device or directory does not exist.", missing.Message)
+        Assert.Equal(53, Assert.Throws(Of Win32Exception)(Sub() Call New NetworkShares.NetworkShare("away", folder).Create("nowhere")).NativeErrorCode)
         Directory.Delete(folder)
     End Sub
 
@@ -88,6 +89,7 @@ Public Class NetworkToolsTests
 
         Dim unknown = Assert.Throws(Of Exception)(Sub() Call New NetworkShares.NetworkShare("data", "").Delete(Nothing))
         Assert.Equal("The share name does not exist.", unknown.Message)
+        Assert.Equal(53, Assert.Throws(Of Win32Exception)(Sub() Call New NetworkShares.NetworkShare("logs", "").Delete("nowhere")).NativeErrorCode)
     End Sub
 
     Private Shared Sub SessionsAndFiles()
