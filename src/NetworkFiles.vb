@@ -66,12 +66,11 @@ Public Class NetworkFiles
         Dim bufptr As IntPtr
         Dim totalentries, resultValue, entriesread As Integer
         Dim resume_handle As IntPtr
-        ' Level 3 selects FILE_INFO_3, and a null server name targets the local computer. Because
-        ' of the argument order, totalentries receives the entries-read count for this buffer.
-        resultValue = NetFileEnum(Nothing, Nothing, Nothing, 3, bufptr, -1, totalentries, entriesread, resume_handle)
+        ' Level 3 selects FILE_INFO_3, and a null server name targets the local computer.
+        resultValue = NetFileEnum(Nothing, Nothing, Nothing, 3, bufptr, -1, entriesread, totalentries, resume_handle)
         If ((resultValue = 0)) Then
             Dim i As Integer
-            For i = 0 To totalentries - 1
+            For i = 0 To entriesread - 1
                 iter = New IntPtr(bufptr.ToInt64 + (i * Marshal.SizeOf(file)))
                 file = CType(Marshal.PtrToStructure(iter, GetType(FILE_INFO_3)), FILE_INFO_3)
 

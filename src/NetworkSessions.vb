@@ -64,22 +64,21 @@ Public Class NetworkSessions
         ' resume_handle carries the enumeration position between calls, so it starts at zero and
         ' must keep its value across loop passes.
         Dim totalentries, resume_handle, entriesread As Integer
-        totalentries = 0
+        entriesread = 0
         resume_handle = 0
         bufptr = New IntPtr(Marshal.SizeOf(GetType(SESSION_INFO_502)))
 
         Do
             ' Level 502 selects the SESSION_INFO_502 layout, and -1 asks for as much data as is
-            ' available. The seventh argument slot is the entries-read output, so totalentries
-            ' holds the number of entries in this buffer, which is what the loop walks.
-            resultValue = NetSessionEnum(computer, Nothing, Nothing, 502, bufptr, -1, totalentries, entriesread, resume_handle)
+            ' available. The loop walks the entries read into this buffer.
+            resultValue = NetSessionEnum(computer, Nothing, Nothing, 502, bufptr, -1, entriesread, totalentries, resume_handle)
 
             ' 234 is ERROR_MORE_DATA. The buffer still holds valid entries, and another call with
             ' the same resume_handle returns the rest.
             If resultValue = 234 Or resultValue = 0 Then
                 Dim iter As Long = bufptr.ToInt64
                 Dim i As Integer
-                For i = 0 To totalentries - 1
+                For i = 0 To entriesread - 1
                     Dim p As New IntPtr(iter)
                     Dim sessionInfo502 As SESSION_INFO_502 = Marshal.PtrToStructure(p, GetType(SESSION_INFO_502))
                     ' Moves one structure size forward to the next entry in the contiguous array.
