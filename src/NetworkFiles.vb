@@ -68,7 +68,7 @@ Public Class NetworkFiles
         Dim resume_handle As IntPtr
         ' Level 3 selects FILE_INFO_3, and a null server name targets the local computer.
         resultValue = NetFileEnum(Nothing, Nothing, Nothing, 3, bufptr, -1, entriesread, totalentries, resume_handle)
-        If ((resultValue = 0)) Then
+        If resultValue = NetworkErrors.NERR_Success Then
             Dim i As Integer
             For i = 0 To entriesread - 1
                 iter = New IntPtr(bufptr.ToInt64 + (i * Marshal.SizeOf(file)))

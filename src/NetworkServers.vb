@@ -137,7 +137,7 @@ Public Class NetworkServers
 
             ' if the result = 0 (NERR_Success as defined at MSDN) it is ok to use the result. ' 
             ' 234 will be ERROR_MORE_DATA which is OK as well. 
-            If returVal = 0 Or returVal = 234 Or dwEntriesread > 0 Then
+            If returVal = NetworkErrors.NERR_Success Or returVal = 234 Or dwEntriesread > 0 Then
                 ' Anything read is used, even when the return code is an error, as long as entries
                 ' were returned.
                 valuePtr = pBuf.ToInt64()

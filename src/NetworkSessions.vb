@@ -75,7 +75,7 @@ Public Class NetworkSessions
 
             ' 234 is ERROR_MORE_DATA. The buffer still holds valid entries, and another call with
             ' the same resume_handle returns the rest.
-            If resultValue = 234 Or resultValue = 0 Then
+            If resultValue = 234 Or resultValue = NetworkErrors.NERR_Success Then
                 Dim iter As Long = bufptr.ToInt64
                 Dim i As Integer
                 For i = 0 To entriesread - 1

@@ -95,7 +95,7 @@ Public Class NetworkShares
 
         ' Only a zero result is read. More data (234) or any failure gives an empty list without
         ' an error.
-        If ((retval = 0) And (retval <> 234)) Then
+        If retval = NetworkErrors.NERR_Success Then
             iter = bufptr
             nStructSize = Marshal.SizeOf(GetType(SHARE_INFO_2))
 
