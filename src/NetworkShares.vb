@@ -102,7 +102,7 @@ Public Class NetworkShares
             ' Walks the entries read, which are the ones actually present in the buffer.
             For i = 0 To read - 1
                 shinfo2 = Marshal.PtrToStructure(iter, GetType(SHARE_INFO_2))
-                iter = New System.IntPtr(iter.ToInt64 + Marshal.SizeOf(GetType(SHARE_INFO_2)))
+                iter = New IntPtr(iter.ToInt64 + nStructSize)
 
 
                 Dim addShare As Boolean = False
