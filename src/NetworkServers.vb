@@ -132,12 +132,12 @@ Public Class NetworkServers
             ' Level 101 selects SERVER_INFO_101 entries. A Nothing server name queries the local
             ' computer. A prefmaxlen of -1 lets the API allocate a buffer big enough for all
             ' entries, so one call normally returns everything.
-            Dim returVal As Integer = NetServerEnum(Nothing, 101, pBuf, -1, dwEntriesread, dwTotalentries, _
+            Dim returnValue As Integer = NetServerEnum(Nothing, 101, pBuf, -1, dwEntriesread, dwTotalentries, _
               CType(serverType, SV_101_TYPES), domain, dwResumehandle)
 
             ' if the result = 0 (NERR_Success as defined at MSDN) it is ok to use the result. ' 
             ' 234 will be ERROR_MORE_DATA which is OK as well. 
-            If returVal = NetworkErrors.NERR_Success Or returVal = 234 Or dwEntriesread > 0 Then
+            If returnValue = NetworkErrors.NERR_Success Or returnValue = 234 Or dwEntriesread > 0 Then
                 ' Anything read is used, even when the return code is an error, as long as entries
                 ' were returned.
                 valuePtr = pBuf.ToInt64()
