@@ -19,13 +19,13 @@ Public Class NetworkServers
 
 
     ' Structure for the return data ByRef from the NetServerEnum proc as listed at MSDN. 
+    ''' <summary>
+    ''' Sequential layout with fields in the native SERVER_INFO_101 order; PtrToStructure and
+    ''' Marshal.SizeOf both rely on this order, so fields must not be reordered, added or
+    ''' removed.
+    ''' </summary>
     <StructLayout(LayoutKind.Sequential)> _
     Private Structure SERVER_INFO_101
-        ''' <summary>
-        ''' Sequential layout with fields in the native SERVER_INFO_101 order; PtrToStructure and
-        ''' Marshal.SizeOf both rely on this order, so fields must not be reordered, added or
-        ''' removed.
-        ''' </summary>
         <MarshalAs(UnmanagedType.U4)> _
         Public sv101_platform_id As UInteger
         <MarshalAs(UnmanagedType.LPWStr)> _
@@ -42,11 +42,11 @@ Public Class NetworkServers
 
 
     ' Enumeration for the last Parameter (servertype) in the NetServerEnum Proc as listed at MSDN. 
+    ''' <summary>
+    ''' Bit values here must equal those in NetworkServer.ServerType, because GetServers
+    ''' converts one to the other by number.
+    ''' </summary>
     Private Enum SV_101_TYPES
-        ''' <summary>
-        ''' Bit values here must equal those in NetworkServer.ServerType, because GetServers
-        ''' converts one to the other by number.
-        ''' </summary>
         SV_TYPE_WORKSTATION = &H1
         SV_TYPE_SERVER = &H2
         SV_TYPE_SQLSERVER = &H4

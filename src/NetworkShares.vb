@@ -11,12 +11,12 @@ Public Class NetworkShares
 #Region "API-structures"
 
     ' This Structure is used to pass share data for Get, Set, and Create
+    ''' <summary>
+    ''' Strings marshal as Unicode pointers and the U4 fields as 32-bit values, in the order of
+    ''' the native SHARE_INFO_2. Both PtrToStructure and NetShareAdd depend on this layout.
+    ''' </summary>
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> _
     Private Structure SHARE_INFO_2
-        ''' <summary>
-        ''' Strings marshal as Unicode pointers and the U4 fields as 32-bit values, in the order of
-        ''' the native SHARE_INFO_2. Both PtrToStructure and NetShareAdd depend on this layout.
-        ''' </summary>
         Public shi2_netname As String
         <MarshalAs(UnmanagedType.U4)> Public shi2_type As Integer
         Public shi2_remark As String
